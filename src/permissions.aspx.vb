@@ -7,22 +7,13 @@ Imports Passwordstate
 Public Class admin_privilegedaccounts_permissions
     Inherits System.Web.UI.Page
 
-    Protected WithEvents litHead As Global.System.Web.UI.WebControls.Literal
     Protected WithEvents RadCodeBlock2 As Global.Telerik.Web.UI.RadCodeBlock
-    Protected WithEvents Head1 As Global.System.Web.UI.HtmlControls.HtmlHead
-    Protected WithEvents hdnBtnPostback As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents RadScriptManager1 As Global.Telerik.Web.UI.RadScriptManager
     Protected WithEvents RadAjaxManager1 As Global.Telerik.Web.UI.RadAjaxManager
-    Protected WithEvents Image2 As Global.System.Web.UI.WebControls.Image
     Protected WithEvents RadCodeBlock3 As Global.Telerik.Web.UI.RadCodeBlock
     Protected WithEvents RadGrid1 As Global.Telerik.Web.UI.RadGrid
-    Protected WithEvents SqlDataSource2 As Global.System.Web.UI.WebControls.SqlDataSource
-    Protected WithEvents BackButton As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents GrantPermissionsButton As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents GridActionsComboBox As Global.Telerik.Web.UI.RadComboBox
-    Protected WithEvents GridActions As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents MainPanel As Global.Telerik.Web.UI.RadAjaxPanel
-    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
@@ -122,7 +113,7 @@ Public Class admin_privilegedaccounts_permissions
                 End If
             End If
             
-            If SecurityGroupID = "0" And userID = "0" Then
+            If SecurityGroupID = "0" And userID <> "" Then
                 CType(rightClickMenu.FindItemByText("View Active Directory Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = False
                 CType(rightClickMenu.FindItemByText("View Local Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = False
             ElseIf SecurityGroupID <> "" Then

@@ -10,6 +10,7 @@ Imports Telerik.Web.UI
 Namespace ASP
     Partial Public Class admin_privilegedaccounts_permissions_aspx
         Inherits Global.admin_privilegedaccounts_permissions
+        Implements System.Web.SessionState.IRequiresSessionState
 
         ''' <summary>
         ''' These shared fields are filled by the first instance created and reused by every later
@@ -581,7 +582,7 @@ Namespace ASP
             Dim dataSource As New SqlDataSource()
             SqlDataSource2 = dataSource
             dataSource.ID = "SqlDataSource2"
-            dataSource.ProviderName = "System.Data.SqlClient"
+            dataSource.ProviderName = ConnectionStringsExpressionBuilder.GetConnectionStringProviderName("PasswordstateConnectionString")
             ' The group ID is passed as a parameter, never concatenated into the text, and members
             ' are listed by first name and then surname.
             dataSource.SelectCommand = "SELECT SecurityGroupsMembership.SecurityGroupID, UserAccounts.UserID, UserAccounts.FirstName, UserAccounts.Surname FROM [UserAccounts] INNER JOIN [SecurityGroupsMembership] on SecurityGroupsMembership.UserID = UserAccounts.UserID WHERE SecurityGroupID=@SecurityGroupID ORDER BY FirstName, Surname"

@@ -1,8 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Namespace ASP
-Partial Public Class admin_privilegedaccounts_permissions_aspx
+Partial Public Class admin_privilegedaccounts_permissions
 
     '''<summary>
     '''Head1 control.
@@ -85,4 +84,3 @@ Partial Public Class admin_privilegedaccounts_permissions_aspx
     '''</remarks>
     Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 End Class
-End Namespace
