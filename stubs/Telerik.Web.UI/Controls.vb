@@ -78,8 +78,9 @@ Namespace Telerik.Web.UI
         Public Event AjaxRequest(sender As Object, e As AjaxRequestEventArgs)
         Public ReadOnly Property AjaxSettings As New List(Of AjaxSetting)
 
-        Protected Overrides Sub OnPreRender(e As EventArgs)
-            MyBase.OnPreRender(e)
+        ''' <summary>Registered at load, so that the page's own startup scripts come after it.</summary>
+        Protected Overrides Sub OnLoad(e As EventArgs)
+            MyBase.OnLoad(e)
             Dim postBack = Page.ClientScript.GetPostBackEventReference(Me, "").Replace("''", "argument||''")
             ScriptManager.RegisterStartupScript(Me, GetType(RadAjaxManager), ClientID, "Sys.Application.addComponent({get_id:function(){return " & Quote(ClientID) & "},ajaxRequest:function(argument){" & postBack & "}});", True)
         End Sub
@@ -209,12 +210,23 @@ Namespace Telerik.Web.UI
             MyBase.New(HtmlTextWriterTag.Select)
         End Sub
 
+        ''' <summary>The chosen item's index: the first item, as a browser shows a select with none chosen.</summary>
+        Private Property SelectedIndex As Integer
+            Get
+                Return ViewState("SelectedIndex")
+            End Get
+            Set(value As Integer)
+                ViewState("SelectedIndex") = value
+            End Set
+        End Property
+
+        ''' <summary>The chosen item's value; setting a value that no item has chooses the first item.</summary>
         Public Property SelectedValue As String
             Get
-                Return If(ViewState("SelectedValue"), "")
+                Return Items(SelectedIndex).Value
             End Get
             Set(value As String)
-                ViewState("SelectedValue") = value
+                SelectedIndex = Math.Max(0, Items.FindIndex(Function(item) item.Value = value))
             End Set
         End Property
 
@@ -233,14 +245,14 @@ Namespace Telerik.Web.UI
 
         Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
             For Each item In Items
-                writer.Write("<option value=""{0}""{1}>{2}</option>", HttpUtility.HtmlAttributeEncode(item.Value), If(item.Value = SelectedValue, " selected", ""), HttpUtility.HtmlEncode(item.Text))
+                writer.Write("<option value=""{0}""{1}>{2}</option>", HttpUtility.HtmlAttributeEncode(item.Value), If(Items.IndexOf(item) = SelectedIndex, " selected", ""), HttpUtility.HtmlEncode(item.Text))
             Next
         End Sub
 
         Public Function LoadPostData(postDataKey As String, postCollection As NameValueCollection) As Boolean Implements IPostBackDataHandler.LoadPostData
-            If postCollection(postDataKey) = SelectedValue Then Return False
+            Dim rendered = SelectedIndex
             SelectedValue = postCollection(postDataKey)
-            Return True
+            Return SelectedIndex <> rendered
         End Function
 
         Public Sub RaisePostDataChangedEvent() Implements IPostBackDataHandler.RaisePostDataChangedEvent
