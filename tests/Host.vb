@@ -34,13 +34,14 @@ Public Class Host
         Return Run("sqlite3", "App_Data/passwordstate.db", statements, False, Site).Trim()
     End Function
 
-    Private Function Run(program As String, arguments As String, input As String, skipBuild As Boolean, folder As String) As String
-        Dim start As New ProcessStartInfo(program, arguments) With {.WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = Not skipBuild}
-        If skipBuild Then start.EnvironmentVariables("SKIP_BUILD") = "1"
+    ''' <summary>Runs a program in the folder; the start script serves the last build and keeps its own output, since the servers it leaves running hold it.</summary>
+    Private Function Run(program As String, arguments As String, input As String, isStart As Boolean, folder As String) As String
+        Dim start As New ProcessStartInfo(program, arguments) With {.WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = Not isStart}
+        If isStart Then start.EnvironmentVariables("SKIP_BUILD") = "1"
         Using process = Diagnostics.Process.Start(start)
             process.StandardInput.Write(input)
             process.StandardInput.Close()
-            Dim output = If(skipBuild, "", process.StandardOutput.ReadToEnd())
+            Dim output = If(isStart, "", process.StandardOutput.ReadToEnd())
             process.WaitForExit()
             Return output
         End Using
