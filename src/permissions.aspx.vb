@@ -41,7 +41,7 @@ Public Class admin_privilegedaccounts_permissions
 
     Protected Sub RadMenu1_ItemClick(sender As Object, e As RadMenuEventArgs)
 
-        Dim privAccountPermission As String = e.Item.Value.ToString()
+        Dim privAccountPermission As String = e.Item.Value
 
         Dim privAccountInfoArray As String() = privAccountPermission.Split("¿"c)
         Dim AccountID As String = ""
@@ -59,14 +59,14 @@ Public Class admin_privilegedaccounts_permissions
                 Session("AccessExpiresAt") = privAccountInfoArray(4)
 
                 Dim sPopupScript As String = "top.openMyRadWindow('/admin/privilegedaccounts/setexpirydate.aspx', 520, 440);"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript, True)
 
             Case "View Local Security Group Membership"
                 
                 Session("SecurityGroupID") = privAccountInfoArray(2)
                 Dim url As String = "/passwords/shared/viewsecuritygroupmembership.aspx?SecurityGroupID=" & privAccountInfoArray(2) & "&SecurityGroupName=" & Server.UrlEncode(privAccountInfoArray(6)) & "&MemberType=" & privAccountInfoArray(5)
                 Dim sPopupScript As String = "top.openMyRadWindow('" & url & "', 450, 550);"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript, True)
                 RadGrid1.Rebind()
 
             Case "View Active Directory Security Group Membership"
@@ -74,7 +74,7 @@ Public Class admin_privilegedaccounts_permissions
                 Session("SecurityGroupID") = privAccountInfoArray(2)
                 Dim url As String = "/passwords/shared/viewsecuritygroupmembership.aspx?SecurityGroupID=" & privAccountInfoArray(2) & "&SecurityGroupName=" & Server.UrlEncode(privAccountInfoArray(6)) & "&MemberType=" & privAccountInfoArray(5)
                 Dim sPopupScript As String = "top.openMyRadWindow('" & url & "', 450, 550);"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", sPopupScript, True)
                 RadGrid1.Rebind()
 
             Case "Remove Access"
@@ -92,12 +92,12 @@ Public Class admin_privilegedaccounts_permissions
             
             Dim rightClickMenu As RadMenu = e.Item.FindControl("RadMenu1")
 
-            Dim PrivilegedAccountACLID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("PrivilegedAccountACLID").ToString()
-            Dim userID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserID").ToString()
-            Dim SecurityGroupID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupID").ToString()
-            Dim ADSecurityGroup As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADSecurityGroup").ToString()
-            Dim UserSecGroup As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserSecurityGroup").ToString()
-            Dim AccessExpiresAt As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("AccessExpiresAt").ToString()
+            Dim PrivilegedAccountACLID As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("PrivilegedAccountACLID").ToString()
+            Dim userID As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserID").ToString()
+            Dim SecurityGroupID As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupID").ToString()
+            Dim ADSecurityGroup As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADSecurityGroup").ToString()
+            Dim UserSecGroup As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserSecurityGroup").ToString()
+            Dim AccessExpiresAt As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("AccessExpiresAt").ToString()
             Dim privilegedAccountID As String = Session("PrivilegedAccountID")
 
 
@@ -114,13 +114,13 @@ Public Class admin_privilegedaccounts_permissions
             End If
             
             If SecurityGroupID = "0" And userID <> "" Then
-                CType(rightClickMenu.FindItemByText("View Active Directory Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = False
-                CType(rightClickMenu.FindItemByText("View Local Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = False
+                rightClickMenu.FindItemByText("View Active Directory Security Group Membership").Visible = False
+                rightClickMenu.FindItemByText("View Local Security Group Membership").Visible = False
             ElseIf SecurityGroupID <> "" Then
                 If ADSecurityGroup = "True" Then
-                    CType(rightClickMenu.FindItemByText("View Active Directory Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = True
+                    rightClickMenu.FindItemByText("View Active Directory Security Group Membership").Visible = True
                 Else
-                    CType(rightClickMenu.FindItemByText("View Local Security Group Membership"), Telerik.Web.UI.RadMenuItem).Visible = True
+                    rightClickMenu.FindItemByText("View Local Security Group Membership").Visible = True
                 End If
             End If
 
@@ -138,24 +138,24 @@ Public Class admin_privilegedaccounts_permissions
                 Dim MyTimeOut As WebControls.Image = CType(item("AccessExpiresAt").FindControl("ExpiresAtImage"), WebControls.Image)
 
                 ' Set its tooltip to the expiry time.
-                If CType(item, GridEditableItem).GetDataKeyValue("AccessExpiresAt").ToString() <> "" Then
+                If item.GetDataKeyValue("AccessExpiresAt").ToString() <> "" Then
 
                     If Session("UserCultureInfo").ToString() <> "" Then
                         Dim dfi = New System.Globalization.CultureInfo(Session("UserCultureInfo").ToString(), False).DateTimeFormat
 
-                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(CType(item, GridEditableItem).GetDataKeyValue("AccessExpiresAt"), DateTime))
+                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
                     Else
                         Dim dfi = New System.Globalization.CultureInfo(Session("CultureInfo").ToString(), False).DateTimeFormat
 
-                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(CType(item, GridEditableItem).GetDataKeyValue("AccessExpiresAt"), DateTime))
+                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
                     End If
                 End If
             End If
 
 
             If Session("PassiveNode") = True Then
-                CType(rightClickMenu.FindItemByText("Modify Expiry Time"), Telerik.Web.UI.RadMenuItem).Enabled = False
-                CType(rightClickMenu.FindItemByText("Remove Access"), Telerik.Web.UI.RadMenuItem).Enabled = False
+                rightClickMenu.FindItemByText("Modify Expiry Time").Enabled = False
+                rightClickMenu.FindItemByText("Remove Access").Enabled = False
             End If
 
         End If
@@ -188,7 +188,7 @@ Public Class admin_privilegedaccounts_permissions
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
         Dim displayJavascript As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", displayJavascript.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", displayJavascript, True)
 
     End Sub
 
