@@ -44,8 +44,6 @@ Public Class admin_privilegedaccounts_permissions
         Dim privAccountPermission As String = e.Item.Value
 
         Dim privAccountInfoArray As String() = privAccountPermission.Split("¿"c)
-        Dim AccountID As String = ""
-        Dim dt As New DataTable
 
         Select Case e.Item.Text
 
@@ -98,7 +96,6 @@ Public Class admin_privilegedaccounts_permissions
             Dim ADSecurityGroup As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADSecurityGroup").ToString()
             Dim UserSecGroup As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserSecurityGroup").ToString()
             Dim AccessExpiresAt As String = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("AccessExpiresAt").ToString()
-            Dim privilegedAccountID As String = Session("PrivilegedAccountID")
 
 
             Dim memberType As String = ""
@@ -135,7 +132,7 @@ Public Class admin_privilegedaccounts_permissions
                 Dim item As GridDataItem = e.Item
 
                 ' Find the expiry image inside the column's item template.
-                Dim MyTimeOut As WebControls.Image = CType(item("AccessExpiresAt").FindControl("ExpiresAtImage"), WebControls.Image)
+                Dim expiresAtImage As WebControls.Image = CType(item("AccessExpiresAt").FindControl("ExpiresAtImage"), WebControls.Image)
 
                 ' Set its tooltip to the expiry time.
                 If item.GetDataKeyValue("AccessExpiresAt").ToString() <> "" Then
@@ -143,11 +140,11 @@ Public Class admin_privilegedaccounts_permissions
                     If Session("UserCultureInfo").ToString() <> "" Then
                         Dim dfi = New System.Globalization.CultureInfo(Session("UserCultureInfo").ToString(), False).DateTimeFormat
 
-                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
+                        expiresAtImage.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
                     Else
                         Dim dfi = New System.Globalization.CultureInfo(Session("CultureInfo").ToString(), False).DateTimeFormat
 
-                        MyTimeOut.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
+                        expiresAtImage.ToolTip = "Access will expire at " & String.Format("{0:" & dfi.ShortDatePattern & " " & dfi.ShortTimePattern & "}", CType(item.GetDataKeyValue("AccessExpiresAt"), DateTime))
                     End If
                 End If
             End If
