@@ -15,4 +15,6 @@ sed "s|@SITE@|$site|g; s|@PORT@|$port|; s|@FASTCGI@|$((port + 1))|" nginx.conf >
 setsid fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:$((port + 1)) > "$site/fastcgi.log" 2>&1 < /dev/null &
 echo $! > "$site/fastcgi.pid"
 nginx -c "$site/nginx.conf"
+# Waits until the FastCGI server takes connections, so the first request does not fail.
+for _ in $(seq 120); do (exec 3<> "/dev/tcp/127.0.0.1/$((port + 1))") 2> /dev/null && break; sleep 0.5; done
 echo "Sign in: http://127.0.0.1:$port/signin.ashx?UserID=admin&PrivilegedAccountID=1&CredentialDescription=Domain%20Admin"

@@ -17,16 +17,6 @@ Public Class Host
         Site = Path.Combine(Path.GetTempPath(), "permissions-site-" & port)
         Url = "http://127.0.0.1:" & port
         Run("bash", "start.sh " & port & " " & Site, "", True, Root)
-        Using client As New WebClient()
-            For attempt = 1 To 120
-                Try
-                    client.DownloadString(Url & "/signin.ashx")
-                    Exit For
-                Catch ex As WebException
-                    Threading.Thread.Sleep(500)
-                End Try
-            Next
-        End Using
     End Sub
 
     ''' <summary>Runs SQL on the host's database and returns what sqlite3 prints.</summary>
